@@ -221,8 +221,6 @@ Public Class CCS
                         dc.SubmitChanges()
                         Try
                             Dim com = (From q In dc.Companies Where q.ID = ud.CompanyID).First
-                            ' The field group keeps this value after the user pass ends, and
-                            ' FindTop reads it.
                             group = com.GroupCode
 
                             ' The users table gets the handle of the group whose groupid is
@@ -653,8 +651,8 @@ Public Class CCS
 
     Function FindTop(ByVal groupcode As String) As Long
         ' Starts from the first company with this group code and walks up parents while each
-        ' parent stays in the group held by the field group. Returns the last company reached, or
-        ' 0 when no company has the code.
+        ' parent stays in the same group code. Returns the last company reached, or 0 when no
+        ' company has the code.
         Dim top As Long = 0
         Dim topid As Long = 0
         Dim dc As New DBDataContext(ConSettings.Ccnn)
@@ -681,11 +679,8 @@ Public Class CCS
                 Do While count = 0
 
                     Try
-                        ' Matches on the field group, not on the argument groupcode. The field
-                        ' still holds the group code last read in EvaluateUsers or EvaluateCompany
-                        ' earlier in the same pass.
-                        Dim qu2 = (From q In dc.Companies Where (q.GroupCode = group And q.ID = top)).First
-                        countdb = SqlHelper.ExecuteScalar(ConSettings.Ccnn, CommandType.Text, "select count(*) from company where id=@id and groupcode=@groupcode", New SqlParameter("@id", qu2.ID), New SqlParameter("@groupcode", If(group, "")))
+                        Dim qu2 = (From q In dc.Companies Where (q.GroupCode = groupcode And q.ID = top)).First
+                        countdb = SqlHelper.ExecuteScalar(ConSettings.Ccnn, CommandType.Text, "select count(*) from company where id=@id and groupcode=@groupcode", New SqlParameter("@id", qu2.ID), New SqlParameter("@groupcode", If(groupcode, "")))
 
                         If countdb > 0 Then
                             count = 0
@@ -728,7 +723,7 @@ Public Class CCS
     ''' block always replaces whatever timer exists, so each tick ends with one timer whose next
     ''' fire is a full interval away.
     ''' </summary>
-    Protected Sub tCheck_Tick()
+    Protected Sub tCheck_Tick(ByVal state As Object)
         Try
             tCheck.Dispose()
             evaluate()

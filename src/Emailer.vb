@@ -245,14 +245,8 @@ Partial Public Class Emailer
         ' First sits outside any Try, so an unknown group code throws to the caller instead of
         ' returning an empty body.
         Dim Group = (From q In db.GroupCodeLimits Where q.GroupCode = groupcode Select q).First
-        Dim detailsstr As String = "Account Details<br /><br />"
-        detailsstr = detailsstr & "Account Number: " & Group.GroupCode & "<br /><br />"
-        detailsstr = detailsstr & "Limit: " & Group.Limit & "<br />"
-        detailsstr = detailsstr & "Balance: " & Group.Balance & "<br />"
-        ' Percentage is balance over limit times 100. For example, a balance of 450 on a limit of
-        ' 500 shows 90.
-        detailsstr = detailsstr & "Percentage: " & ((Group.Balance * 100) / Group.Limit) & "<br />"
-        detailsstr = detailsstr & "Suspended: " & Group.Suspended.ToString() & "<br />"
+        Dim detailsstr As String = AccountDetails(Group.GroupCode, Group.Limit, Group.Balance, Group.Suspended)
+        Percent = roundUp((Group.Balance * 100) / Group.Limit)
 
         greetme = "Administrator"
         i = 1
@@ -274,6 +268,14 @@ Partial Public Class Emailer
             i += 1
         Next
 
+        Return FillTags(emailstr, id, greetme, groupcode, Percent, Group.Balance, Group.Limit, detailsstr, "Company", groupcode)
+    End Function
+
+    ''' <summary>
+    ''' Fills the placeholders that the user, company and group templates share, and wraps the
+    ''' result in the header and footer of company id's settings.
+    ''' </summary>
+    Private Function FillTags(ByVal emailstr As String, ByVal id As Long, ByVal greetme As String, ByVal groupcode As String, ByVal Percent As Double, ByVal balance As Double, ByVal limit As Double, ByVal detailsstr As String, ByVal type As String, ByVal value As String) As String
         Dim EmailHeader, EmailFooter As String
         EmailFooter = String.Empty
         EmailHeader = String.Empty
@@ -289,13 +291,13 @@ Partial Public Class Emailer
                 emailstr = emailstr.Replace("{Groupcode}", groupcode)
                 emailstr = emailstr.Replace("{AccountsEmail}", ConSettings.AccountsDeptEmail)
                 emailstr = emailstr.Replace("{Percent}", Percent)
-                emailstr = emailstr.Replace("{Balance}", Group.Balance)
-                emailstr = emailstr.Replace("{Limit}", Group.Limit)
+                emailstr = emailstr.Replace("{Balance}", balance)
+                emailstr = emailstr.Replace("{Limit}", limit)
                 emailstr = emailstr.Replace("{Details}", detailsstr)
                 emailstr = emailstr.Replace("{SupportEmail}", GetCompanySettingInfo(id, "Support_Email_Address"))
                 emailstr = emailstr.Replace("{Date}", Now)
-                emailstr = emailstr.Replace("{type}", "Company")
-                emailstr = emailstr.Replace("{Value}", groupcode)
+                emailstr = emailstr.Replace("{type}", type)
+                emailstr = emailstr.Replace("{Value}", value)
             Catch ex As Exception
 
             End Try
