@@ -1,5 +1,5 @@
 ''' <summary>
-''' SqlServer.exe folder port database=script.sql [database=script.sql ...]
+''' The SQL Server stand-in's program (see Server): SqlServer.exe folder port database=script.sql [database=script.sql ...]
 ''' Builds each database anew in folder from its scripts, in the order given (the schema first,
 ''' then any scripts with rows), then serves 127.0.0.1:port until it is stopped.
 ''' </summary>

@@ -1,5 +1,5 @@
--- The RightFax database as far as Cube Credit Service uses it: groups and their handles, and the
--- fax users with the group they belong to.
+-- The RightFax database of the SQL Server stand-in, as far as Cube Credit Service uses it: groups
+-- and their handles, and the fax users with the group they belong to.
 CREATE TABLE groups (
     groupid nvarchar(50) NOT NULL PRIMARY KEY,
     handle nvarchar(50) NULL

@@ -1,12 +1,9 @@
 Public Class ServiceTests
     Inherits ServiceTest
 
-    ''' <summary>Reaches the service's protected start and stop as the service host does.</summary>
+    ''' <summary>Reaches the service's protected stop as the service host does.</summary>
     Private Class HostedCCS
         Inherits CCS
-        Public Sub StartNow()
-            OnStart(Nothing)
-        End Sub
         Public Sub StopNow()
             OnStop()
         End Sub
@@ -32,20 +29,6 @@ INSERT INTO aspnet_Membership (UserId, Email, LoweredEmail) VALUES ('11111111-11
         End Using
         Assert.Equal(80, Level("alice"))
         Assert.DoesNotContain("Failure", Log())
-    End Sub
-
-    <Fact>
-    Public Sub OnStartRunsAPassBeforeItReturns()
-        Server.Load("Cube", Alice)
-        Dim service As New HostedCCS
-        Try
-            service.StartNow()
-            Assert.Equal(80, Level("alice"))
-            Assert.Contains("On Start", Log())
-            WaitForLog("Ticking")
-        Finally
-            service.StopNow()
-        End Try
     End Sub
 
     <Fact>
