@@ -26,7 +26,7 @@ Friend Class Session
                 Dim msg = Receive(type, status)
                 If msg Is Nothing Then Exit Do
                 ' A pooled connection's reuse: drop what its last user left open.
-                If (status And 8) <> 0 AndAlso transaction <> 0 Then EndTransaction("ROLLBACK")
+                If (status And 8) <> 0 AndAlso transaction <> 0 Then Transact("ROLLBACK", 0)
                 Dim r As New BinaryReader(New MemoryStream(msg))
                 Select Case type
                     Case &H12 ' PRELOGIN: VERSION 13.0, ENCRYPTION not supported
@@ -274,30 +274,26 @@ Friend Class Session
         SkipHeaders(r)
         Select Case r.ReadUInt16()
             Case 5 ' begin
-                SyncLock Server.Gate
-                    Using cmd As New SqliteCommand("BEGIN", cn)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                End SyncLock
                 lastTransaction += 1
-                transaction = lastTransaction
+                Transact("BEGIN", lastTransaction)
                 w.Write(New Byte() {&HE3, 11, 0, 8, 8})
                 w.Write(transaction)
                 w.Write(CByte(0))
             Case 7 ' commit
                 w.Write(New Byte() {&HE3, 11, 0, 9, 0, 8})
                 w.Write(transaction)
-                EndTransaction("COMMIT")
+                Transact("COMMIT", 0)
             Case 8 ' rollback
                 w.Write(New Byte() {&HE3, 11, 0, 10, 0, 8})
                 w.Write(transaction)
-                EndTransaction("ROLLBACK")
+                Transact("ROLLBACK", 0)
         End Select
         Done(&HFD, 0, 0, 0)
     End Sub
 
-    Private Sub EndTransaction(ByVal sql As String)
-        transaction = 0
+    ''' <summary>Runs BEGIN, COMMIT or ROLLBACK; descriptor is the open transaction's afterwards, 0 for none.</summary>
+    Private Sub Transact(ByVal sql As String, ByVal descriptor As Long)
+        transaction = descriptor
         SyncLock Server.Gate
             Using cmd As New SqliteCommand(sql, cn)
                 cmd.ExecuteNonQuery()
