@@ -296,7 +296,7 @@ Public Class CCS
                 Dim p As Integer = 0
                 Dim dupl As Boolean = False
                 Try
-                    Do While count = 0
+                    Do While count = 0 And top <> topid
                         Try
                             Dim q4 = From q In dc.Companies Where q.ID = top
                             Dim q5 = q4.First
@@ -306,8 +306,8 @@ Public Class CCS
                             count2 = SqlHelper.ExecuteScalar(ConSettings.Ccnn, CommandType.Text, "select count(*) from company where id=@id", New SqlParameter("@id", q5.ID))
                             If count2 = 1 Then
                                 count = 0
-                                top = q5.ParentID
                                 topid = q5.ID
+                                top = q5.ParentID
                             Else
                                 count = 1
                                 top = q5.ID
@@ -315,10 +315,9 @@ Public Class CCS
                         Catch exc As Exception
 
                             ' topid is the last company read successfully. Example: 12 → 5 → 1,
-                            ' where company 1 has ParentID 0 and no company 0 exists. top moves 5,
-                            ' 1, 0, the lookup of 0 throws, and top ends at 1. The chain must end
-                            ' this way, because a cycle of parents keeps the count at 1 and the
-                            ' loop never exits.
+                            ' where company 1 has ParentID 0 (or NULL) and no company 0 exists. top
+                            ' moves 5, 1, 0, the lookup of 0 throws, and top ends at 1. A company
+                            ' that is its own parent ends the loop at once through its condition.
                             top = topid
                             count = 1
                             If p = 0 Then
@@ -331,14 +330,12 @@ Public Class CCS
 
                 End Try
 
-                ' First throws when the top company has no settings row. That reaches the outer
-                ' Catch and ends the pass for all remaining companies.
                 Dim Query = From q In dc.Settings Where q.CompanyID = top
-                Dim query2 = Query.First
+                Dim query2 = Query.FirstOrDefault
                 Dim TopAdminEmail As String = ""
                 Try
-                    ' A null address makes ToString throw, which selects the fixed fallback
-                    ' address.
+                    ' A null address, or no settings row for the top company, makes this throw,
+                    ' which selects the fixed fallback address.
                     TopAdminEmail = query2.Administrator_Email_Address.ToString
                 Catch ex As Exception
                     TopAdminEmail = "Provisioning@provider.example"
@@ -352,6 +349,7 @@ Public Class CCS
                         e.buildEmailC(id, "Eighty_Percent_Limit_Email_Company", TopAdminEmail)
 
                     Catch ex As Exception
+                        Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                     End Try
 
 
@@ -364,6 +362,7 @@ Public Class CCS
                         e.buildEmailC(id, "Ninety_Percent_Limit_Email_Company", TopAdminEmail)
 
                     Catch ex As Exception
+                        Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                     End Try
                 ElseIf perc >= 95 And perc < 100 And cmp.Credit_Level <> 95 Then
                     cmp.Credit_Level = 95
@@ -373,6 +372,7 @@ Public Class CCS
                         e.buildEmailC(id, "NinetyFive_Percent_Limit_Email_Company", TopAdminEmail)
 
                     Catch ex As Exception
+                        Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                     End Try
                 ElseIf perc >= 100 And ((cmp.Suspended <> True) And cmp.Credit_Level <> 100) Then
                     cmp.Credit_Level = 100
@@ -397,11 +397,10 @@ Public Class CCS
 
                                     strEmail = dr("Userid").ToString
                                     strUname = dr("Username").ToString
-                                    ' A Userid that is not a GUID, or a user with no membership
-                                    ' row, throws here. This is outside the per-user Try, so it
-                                    ' ends this branch before the e-mail is sent.
+                                    ' A user with no membership row or address is not in the
+                                    ' partner domain, so it is suspended.
                                     Dim email = From q In dc.aspnet_Memberships Where q.UserId = New Guid(strEmail.ToString) Select mail = q.Email
-                                    Dim email2 = (email).First
+                                    Dim email2 = If((email).FirstOrDefault, "")
                                     Try
                                         If email2.Contains("partner-domain.example") Then
                                             Continue For
@@ -410,12 +409,13 @@ Public Class CCS
                                             SqlHelper.ExecuteNonQuery(ConSettings.RFcnn, CommandType.Text, "update users set groupid=@groupid where userid=@userid", New SqlParameter("@groupid", handle), New SqlParameter("@userid", strUname))
                                         End If
                                     Catch ex As Exception
-
+                                        Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                                     End Try
                                 Next
                                 Dim e As New Emailer
                                 e.buildEmailC(id, "Exceeded_Limit_Email_Company", TopAdminEmail)
                             Catch ex As Exception
+                                Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                             End Try
                         Else
 
@@ -445,7 +445,7 @@ Public Class CCS
                                             SqlHelper.ExecuteNonQuery(ConSettings.RFcnn, CommandType.Text, "update users set groupid=@groupid where userid=@userid", New SqlParameter("@groupid", handle), New SqlParameter("@userid", strUname))
 
                                         Catch ex As Exception
-
+                                            Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                                         End Try
                                     Next
 
@@ -454,6 +454,7 @@ Public Class CCS
                                 Dim e As New Emailer
                                 e.buildEmailC(id, "Exceeded_Limit_Email_Company", TopAdminEmail)
                             Catch ex As Exception
+                                Dim el As New Errorlog(Now & vbNewLine & ex.Message.ToString)
                             End Try
                         End If
                     Catch ex As Exception
@@ -489,16 +490,16 @@ Public Class CCS
                     ' this Try skips only this group code, without logging.
                     Dim top As Long = FindTop(qu4.GroupCode)
                     Dim Query = From q In dc.Settings Where q.CompanyID = top
-                    Dim query2 = Query.First
+                    Dim query2 = Query.FirstOrDefault
 
 
-                    Dim GroupCodeAdminEmail As String = query2.Administrator_Email_Address
+                    Dim GroupCodeAdminEmail As String = query2?.Administrator_Email_Address
 
 
 
                     Try
-                        ' ToString on a null address throws, which switches to the accounts
-                        ' department address.
+                        ' ToString on a null address, or when the top company has no settings
+                        ' row, throws, which switches to the accounts department address.
                         GroupCodeAdminEmail = GroupCodeAdminEmail.ToString
                     Catch ex As Exception
                         GroupCodeAdminEmail = ConSettings.AccountsDeptEmail
@@ -623,7 +624,7 @@ Public Class CCS
                                     SqlHelper.ExecuteNonQuery(ConSettings.RFcnn, CommandType.Text, "update users set groupid=@groupid where userid=@userid", New SqlParameter("@groupid", handle), New SqlParameter("@userid", test))
 
                                 Catch ex As Exception
-
+                                    Dim el As New Errorlog(Now & vbNewLine & "Groupcode Limit Error " & ex.Message.ToString)
                                 End Try
                             Next
 
@@ -676,7 +677,7 @@ Public Class CCS
 
             Try
 
-                Do While count = 0
+                Do While count = 0 And top <> topid
 
                     Try
                         Dim qu2 = (From q In dc.Companies Where (q.GroupCode = groupcode And q.ID = top)).First
@@ -685,8 +686,8 @@ Public Class CCS
                         If countdb > 0 Then
                             count = 0
 
-                            top = qu2.ParentID
                             topid = qu2.ID
+                            top = qu2.ParentID
 
                         Else
                             count = 1
@@ -779,6 +780,7 @@ Public Class CCS
             dc.ScheduledEmails.InsertOnSubmit(sch)
             dc.SubmitChanges()
             Dim eml As New Errorlog(Now & vbNewLine & "Email scheduled ")
+            Return True
 
         Catch ex As Exception
             Dim el As New Errorlog(Now & vbNewLine & "Email failed " & ex.Message.ToString)

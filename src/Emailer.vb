@@ -206,10 +206,11 @@ Partial Public Class Emailer
             qq.Receipients = strtoaddress
             db.ScheduledEmails.InsertOnSubmit(qq)
             ' A failed insert is caught below and only logged, so the caller receives no
-            ' exception.
+            ' exception and the function returns False.
             db.SubmitChanges()
 
             Dim success As New Errorlog(Now & vbNewLine & "Email scheduled ")
+            Return True
         Catch ex As Exception
             Dim er As New Errorlog(Now & vbNewLine & "Email failed " & ex.Message.ToString)
         End Try

@@ -6,7 +6,7 @@ Public Class EmailTests
         Server.Load("Cube", "UPDATE Company SET Credit_Balance = 500, Credit_Limit = 1000 WHERE ID = 1;
 INSERT INTO SystemEmailTemplates (TemplateName, Template) VALUES ('Account Suspension', '{Name}: {Value} is at {Percent}%. {Details}');")
         Dim mailer As New Emailer
-        mailer.buildEmailC(1, "Accounts", "top@cube.example")
+        Assert.True(mailer.buildEmailC(1, "Accounts", "top@cube.example"))
         Assert.Equal({"admin@cube.example,accounts@cube.example,top@cube.example | Exceeded Limitation Email | <h>Administrator: Cube is at 50%. " &
             "Account Details<br /><br />Account Number: Cube<br /><br />Limit: 1000<br />Balance: 500<br />Percentage: 50<br />Suspended: False<br /></h>"}, Emails())
     End Sub
