@@ -161,7 +161,6 @@ Public Class CCS
     Sub EvaluateUsers()
         Try
             Dim dc As New DBDataContext(ConSettings.Ccnn)
-            Dim rd As New RFDBDataContext(ConSettings.RFcnn)
             Try
                 Dim qu = From q In dc.UserDatas Where q.Credit_Limit <> 0
 
@@ -175,7 +174,6 @@ Public Class CCS
                     ' band. 1,000 of 1,000 gives 100, the suspend branch. Zero limits are filtered
                     ' out by the query.
                     perc = ((bal * 100) / lim)
-                    lim = lim
 
                     Dim user As String = ""
                     If perc >= 80 And perc < 90 And ud.Credit_Level <> 80 Then
@@ -260,7 +258,6 @@ Public Class CCS
     Sub EvaluateCompany()
         Try
             Dim dc As New DBDataContext(ConSettings.Ccnn)
-            Dim rd As New RFDBDataContext(ConSettings.RFcnn)
             ' Companies already at level 100 are skipped, so a company that reached its limit is
             ' not evaluated again while its level stays 100.
             Dim qu = From q In dc.Companies Where q.Credit_Limit <> 0 And q.Credit_Level <> 100
@@ -272,7 +269,6 @@ Public Class CCS
                 lim = cmp.Credit_Limit
 
                 perc = ((bal * 100) / lim)
-                lim = lim
 
                 group = cmp.GroupCode
 
@@ -293,8 +289,6 @@ Public Class CCS
 
                 Dim count As Integer = 0
                 Dim count2 As Integer = 0
-                Dim p As Integer = 0
-                Dim dupl As Boolean = False
                 Try
                     Do While count = 0 And top <> topid
                         Try
@@ -320,11 +314,7 @@ Public Class CCS
                             ' that is its own parent ends the loop at once through its condition.
                             top = topid
                             count = 1
-                            If p = 0 Then
-                                dupl = True
-                            End If
                         End Try
-                        p = p + 1
                     Loop
                 Catch ex As Exception
 
@@ -388,8 +378,6 @@ Public Class CCS
                         If id = 1 Then
                             Try
                                 Dim dt As DataTable = ToDataTable(dc.GetOutboundOnly(1))
-                                Dim qu3 = (From q In dc.Companies Where q.ID = 1).First
-                                Dim qu4 = qu3.GroupCode
 
                                 Dim handle As Object = SqlHelper.ExecuteScalar(ConSettings.RFcnn, CommandType.Text, "select handle from groups where groupid=@groupid", New SqlParameter("@groupid", ConSettings.InboundGroupcode.ToString))
 
@@ -436,8 +424,6 @@ Public Class CCS
                                     Dim dt As DataTable = ToDataTable(dc.GetOutboundOnly(strdr2))
                                     Dim handle As Object = SqlHelper.ExecuteScalar(ConSettings.RFcnn, CommandType.Text, "select handle from groups where groupid=@groupid", New SqlParameter("@groupid", ConSettings.InboundGroupcode.ToString))
 
-                                    Dim test As String = ""
-
                                     For Each dr As DataRow In dt.Rows
                                         Try
                                             strUname = dr("Username").ToString
@@ -475,7 +461,6 @@ Public Class CCS
     Sub EvaluateGroupCode()
         Try
             Dim dc As New DBDataContext(ConSettings.Ccnn)
-            Dim rd As New RFDBDataContext(ConSettings.RFcnn)
             Dim qu3 = From q In dc.GroupCodeLimits Where q.Limit <> 0
 
             For Each qu4 In qu3
@@ -484,7 +469,6 @@ Public Class CCS
                 lim = qu4.Limit
 
                 perc = ((bal * 100) / lim)
-                lim = lim
                 Try
                     ' FindTop returns 0 when no company carries the group code. Any failure in
                     ' this Try skips only this group code, without logging.
@@ -523,7 +507,6 @@ Public Class CCS
         ' Applies the group-code bands to the group code's own Credit_Level. At the limit it flags
         ' the group code and each of its companies suspended and moves their outbound-only users.
         Dim dc As New DBDataContext(ConSettings.Ccnn)
-        Dim rd As New RFDBDataContext(ConSettings.RFcnn)
 
         Try
             ' First throws when the group code has no row, and the outer Catch logs it. This
@@ -657,7 +640,6 @@ Public Class CCS
         Dim top As Long = 0
         Dim topid As Long = 0
         Dim dc As New DBDataContext(ConSettings.Ccnn)
-        Dim rd As New RFDBDataContext(ConSettings.RFcnn)
         Try
             Dim qu4 = (From q In dc.Companies Where (q.GroupCode = groupcode)).First
             Try
@@ -672,8 +654,6 @@ Public Class CCS
 
             Dim count As Integer = 0
             Dim countdb As Integer = 0
-            Dim p As Integer = 0
-            Dim dupl As Boolean = False
 
             Try
 
@@ -700,13 +680,8 @@ Public Class CCS
 
 
                         count = 1
-                        If p = 0 Then
-                            dupl = True
-
-                        End If
 
                     End Try
-                    p = p + 1
 
                 Loop
 

@@ -13,7 +13,6 @@ Partial Public Class Emailer
     Public Function buildEmail(ByVal userID As Guid, ByVal templatename As String) As Boolean
         Dim body As String
         Dim db As New DBDataContext(ConSettings.Ccnn)
-        Dim strCCName As String = ""
 
         ' First sits outside the Try blocks, so a user without a matching membership and settings
         ' row throws to the caller.
@@ -73,7 +72,6 @@ Partial Public Class Emailer
     Public Function buildEmailC(ByVal CompanyId As Long, ByVal templatename As String, ByVal TopEmail As String) As Boolean
         Dim body As String
         Dim db As New DBDataContext(ConSettings.Ccnn)
-        Dim strCCName As String = ""
         Dim arrayReceipient() As String
         ' First throws to the caller when the company has no Settings row.
         Dim ccSql = (From q In db.Companies Join s In db.Settings On q.ID Equals s.CompanyID Where q.ID = CompanyId Select q.ID, q.Name, q.GroupCode, s.Administrator_Email_Address).First
@@ -135,7 +133,6 @@ Partial Public Class Emailer
     Public Function buildEmailGroup(ByVal CompanyId As Long, ByVal templatename As String, ByVal TopEmail As String, ByVal groupcode As String) As Boolean
         Dim body As String
         Dim db As New DBDataContext(ConSettings.Ccnn)
-        Dim strCCName As String = ""
 
 
         templatename = templatename.ToLower
@@ -218,7 +215,6 @@ Partial Public Class Emailer
     End Function
 
     Function roundUp(ByVal dblValue As Double) As Double
-        Dim dblTemp As Double
         Dim strTemp As Long
         Dim strTemp2 As String
 
