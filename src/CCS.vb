@@ -369,7 +369,7 @@ Public Class CCS
                     dc.SubmitChanges()
 
                     Try
-                        Dim strEmail As String = ""
+                        Dim strUserid As String = ""
                         Dim strUname As String = ""
 
                         ' Company 1 is handled on its own. Only its outbound-only users are
@@ -383,11 +383,11 @@ Public Class CCS
 
                                 For Each dr As DataRow In dt.Rows
 
-                                    strEmail = dr("Userid").ToString
+                                    strUserid = dr("Userid").ToString
                                     strUname = dr("Username").ToString
                                     ' A user with no membership row or address is not in the
                                     ' partner domain, so it is suspended.
-                                    Dim email = From q In dc.aspnet_Memberships Where q.UserId = New Guid(strEmail.ToString) Select mail = q.Email
+                                    Dim email = From q In dc.aspnet_Memberships Where q.UserId = New Guid(strUserid) Select mail = q.Email
                                     Dim email2 = If((email).FirstOrDefault, "")
                                     Try
                                         If email2.Contains("partner-domain.example") Then
@@ -415,13 +415,13 @@ Public Class CCS
                                 ' flagged suspended and has its outbound-only users moved to the
                                 ' restricted group.
                                 For Each dr2 As DataRow In dt2.Rows
-                                    Dim strdr2 As Integer = dr2("Id")
-                                    Dim qu2 = From q In dc.Companies Where q.ID = strdr2
+                                    Dim companyid As Integer = dr2("Id")
+                                    Dim qu2 = From q In dc.Companies Where q.ID = companyid
                                     Dim qu3 = (qu2).First
 
                                     qu3.Suspended = 1
                                     dc.SubmitChanges()
-                                    Dim dt As DataTable = ToDataTable(dc.GetOutboundOnly(strdr2))
+                                    Dim dt As DataTable = ToDataTable(dc.GetOutboundOnly(companyid))
                                     Dim handle As Object = SqlHelper.ExecuteScalar(ConSettings.RFcnn, CommandType.Text, "select handle from groups where groupid=@groupid", New SqlParameter("@groupid", ConSettings.InboundGroupcode.ToString))
 
                                     For Each dr As DataRow In dt.Rows
@@ -597,14 +597,14 @@ Public Class CCS
 
                             Dim handle As Object = SqlHelper.ExecuteScalar(ConSettings.RFcnn, CommandType.Text, "select handle from groups where groupid=@groupid", New SqlParameter("@groupid", ConSettings.InboundGroupcode.ToString))
 
-                            Dim test As String = ""
+                            Dim strUname As String = ""
 
                             For Each dr As DataRow In dt.Rows
 
                                 Try
-                                    test = dr("Username").ToString
-                                    SqlHelper.ExecuteNonQuery(ConSettings.Ccnn, CommandType.Text, "update userdata set Suspended=1 where username=@username", New SqlParameter("@username", test))
-                                    SqlHelper.ExecuteNonQuery(ConSettings.RFcnn, CommandType.Text, "update users set groupid=@groupid where userid=@userid", New SqlParameter("@groupid", handle), New SqlParameter("@userid", test))
+                                    strUname = dr("Username").ToString
+                                    SqlHelper.ExecuteNonQuery(ConSettings.Ccnn, CommandType.Text, "update userdata set Suspended=1 where username=@username", New SqlParameter("@username", strUname))
+                                    SqlHelper.ExecuteNonQuery(ConSettings.RFcnn, CommandType.Text, "update users set groupid=@groupid where userid=@userid", New SqlParameter("@groupid", handle), New SqlParameter("@userid", strUname))
 
                                 Catch ex As Exception
                                     Dim el As New Errorlog(Now & vbNewLine & "Groupcode Limit Error " & ex.Message.ToString)
@@ -733,25 +733,25 @@ Public Class CCS
             sch.BodyText = body
             sch.Subject = subject
             sch.Format = "Html"
-            Dim stte As String = ""
+            Dim strtoaddress As String = ""
             Dim p As Integer = 0
             For Each Str As String In toAddress
                 If p = 0 Then
                     Try
-                        stte = Str
+                        strtoaddress = Str
                     Catch ex As Exception
 
                     End Try
                 Else
                     Try
-                        stte = stte & "," & Str
+                        strtoaddress = strtoaddress & "," & Str
                     Catch ex As Exception
 
                     End Try
                 End If
                 p = p + 1
             Next
-            sch.Receipients = stte
+            sch.Receipients = strtoaddress
             dc.ScheduledEmails.InsertOnSubmit(sch)
             dc.SubmitChanges()
             Dim eml As New Errorlog(Now & vbNewLine & "Email scheduled ")

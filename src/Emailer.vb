@@ -171,13 +171,13 @@ Partial Public Class Emailer
 
     Public Function sendEmail(ByVal toAddress As String(), ByVal fromAddress As String, ByVal body As String, ByVal subject As String, Optional ByVal isBodyHTML As Boolean = True, Optional ByVal attachement As String = "") As Boolean
         Dim db As New DBDataContext(ConSettings.Ccnn)
-        Dim qq As New ScheduledEmail
+        Dim sch As New ScheduledEmail
         Try
             ' The email is only queued in ScheduledEmails, and sending it is due immediately.
-            qq.DateTimeToSend = Now
-            qq.BodyText = body
-            qq.Subject = subject
-            qq.Format = "Html"
+            sch.DateTimeToSend = Now
+            sch.BodyText = body
+            sch.Subject = subject
+            sch.Format = "Html"
 
             Dim strtoaddress As String = ""
             Dim cn As Integer = 0
@@ -200,8 +200,8 @@ Partial Public Class Emailer
 
                 cn += 1
             Next
-            qq.Receipients = strtoaddress
-            db.ScheduledEmails.InsertOnSubmit(qq)
+            sch.Receipients = strtoaddress
+            db.ScheduledEmails.InsertOnSubmit(sch)
             ' A failed insert is caught below and only logged, so the caller receives no
             ' exception and the function returns False.
             db.SubmitChanges()
@@ -215,17 +215,17 @@ Partial Public Class Emailer
     End Function
 
     Function roundUp(ByVal dblValue As Double) As Double
-        Dim strTemp As Long
-        Dim strTemp2 As String
+        Dim dotPosition As Long
+        Dim strUpToDot As String
 
         ' InStr works on the number's string form. For 12.3 the dot is at position 3, Left gives
         ' "12." and adding 1 yields 13. A whole value such as 12 has no dot and comes back as is.
-        strTemp = InStr(1, dblValue, ".", CompareMethod.Text)
+        dotPosition = InStr(1, dblValue, ".", CompareMethod.Text)
         ' The dot is looked for literally, so a culture that writes the decimal separator
         ' differently never reaches this branch.
-        If strTemp > 0 Then
-            strTemp2 = Left(dblValue, strTemp)
-            roundUp = strTemp2 + 1
+        If dotPosition > 0 Then
+            strUpToDot = Left(dblValue, dotPosition)
+            roundUp = strUpToDot + 1
         Else
             roundUp = dblValue
         End If
